@@ -151,7 +151,7 @@ Public Module bmBase
 
     ''' <summary>Writes psText to psFile in poEncoding, or the system's encoding when Nothing.</summary>
     Public Sub WriteText(ByVal psText As String, ByVal psFile As String, ByVal poEncoding As Encoding)
-        File.WriteAllText(psFile, psText, If(poEncoding, Encoding.Default))
+        File.WriteAllBytes(psFile, If(poEncoding, Encoding.Default).GetBytes(psText))
     End Sub
 
     Public Function FormatFS(ByVal pvValue As Object, ByVal psFormat As String) As String
