@@ -212,7 +212,10 @@ Public Module bmBase
     ''' </summary>
     Public Function FTPUpdateProg(ByVal psProgName As String, ByVal pbShowMsg As Boolean) As Boolean
         Dim loFTP As New FitsFTP()
-        Dim lsProg As String = AddBackslash(App.Path, "\") & psProgName
+        Dim lsGot As String = AddBackslash(App.Path, "\") & psProgName
+        ' Windows file names ignore case: the program file may stand as PayServ2.exe for PayServ2.EXE.
+        Dim lsProg As String = Directory.GetFiles(App.Path).FirstOrDefault(Function(f) String.Equals(Path.GetFileName(f), psProgName, StringComparison.OrdinalIgnoreCase))
+        If lsProg Is Nothing Then lsProg = lsGot
         Dim lsOld As String = lsProg & ".OLD"
         Dim lsMsg As String
         If Not loFTP.Open() Then
@@ -224,9 +227,10 @@ Public Module bmBase
             If FileExists(lsProg) Then File.Move(lsProg, lsOld)
             FTPUpdateProg = loFTP.GetFile(App.Path, psProgName)
             If FTPUpdateProg Then
+                If Path.GetFileName(lsProg) <> psProgName Then File.Move(lsGot, lsProg)
                 lsMsg = _T("程式更新完成, 請重新啟動", "") & ":" & psProgName
             Else
-                If FileExists(lsProg) Then File.Delete(lsProg)
+                If FileExists(lsGot) Then File.Delete(lsGot)
                 If FileExists(lsOld) Then File.Move(lsOld, lsProg)
                 lsMsg = _T("程式更新失敗", "") & ":" & psProgName
             End If
