@@ -101,6 +101,8 @@ L1:
     ''' </summary>
     Private Sub cmdExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdExit.Click
         mbInputOK = False
+        ' A dialog result ends ShowDialog with its owner enabled again also under Mono, where Hide alone leaves it disabled.
+        Me.DialogResult = DialogResult.Cancel
         Me.Hide()
     End Sub
 
@@ -189,6 +191,7 @@ L1:
     ''' </summary>
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         mbInputOK = True
+        Me.DialogResult = DialogResult.OK
         Me.Hide()
     End Sub
 

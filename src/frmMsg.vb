@@ -235,6 +235,8 @@ L1:
         On Error Resume Next
         cmdExit.Focus()
         If cmdOK.Visible = False Then
+            ' A dialog result ends ShowDialog with its owner enabled again also under Mono, where Hide alone leaves it disabled.
+            Me.DialogResult = DialogResult.Cancel
             Me.Hide()
         End If
     End Sub
@@ -251,6 +253,7 @@ L1:
         On Error Resume Next
         miTick = miTick + 1
         If miTick > miWaitTime Then
+            Me.DialogResult = DialogResult.Cancel
             Me.Hide()
         End If
     End Sub

@@ -4,6 +4,7 @@
 ''' </summary>
 Public Module Driver
     Public Sub Main(ByVal args As String())
+        Console.OutputEncoding = New UTF8Encoding(False)
         Dim loMain As New PayServ2.fmMain()
         AddHandler loMain.Shown, Sub() ThreadPool.QueueUserWorkItem(Sub() Script(loMain, args(0)))
         Application.Run(loMain)
