@@ -100,7 +100,7 @@ Public Class ServiceTests
                                                          Return loForm
                                                      End Function)
                 Dim lsGrid As String = P.Grid(loOther)
-                OnUi(P.Main, Function() Dispose(loOther))
+                OnUi(P.Main, Function() CloseForm(loOther))
                 Assert.Contains("ThreadCount:" & lsCase(1) & vbTab, lsGrid)
                 Assert.Contains("TCPPWD:1111" & vbTab, lsGrid)
                 Assert.Contains("PortNO:3710" & vbTab, lsGrid)
@@ -110,7 +110,7 @@ Public Class ServiceTests
         End Try
     End Sub
 
-    Private Shared Function Dispose(ByVal poForm As Form) As Boolean
+    Private Shared Function CloseForm(ByVal poForm As Form) As Boolean
         poForm.Close()
         Return True
     End Function
