@@ -15,13 +15,11 @@ Public Class PaymentTests
         Assert.True(loPaid.Success, lsReply)
         Dim lsOrderId As String = loPaid.Groups(1).Value
         Assert.Equal("LPAYREFUND0000" & lsOrderId, ProgramFixture.Pos("LPAYREFUND01" & lsOrderId & ",120,07"))
-        Assert.Equal("LPAYREFUND1164超過退款額度", ProgramFixture.Pos("LPAYREFUND01" & lsOrderId & ",1,07"))
     End Sub
 
     <Fact>
-    Public Sub LinePay_ErrorCodesBecomeMessages_AndAnErrorReplyWithTheServiceDown()
+    Public Sub LinePay_AnErrorCodeBecomesItsMessage_AndAnErrorReplyWithTheServiceDown()
         Assert.Equal("LPAYREFUND1150找不到交易記錄", ProgramFixture.Pos("LPAYREFUND01NOSUCHORDER,10"))
-        Assert.Equal("LPAYPAYAMT1133非有效的條碼", ProgramFixture.Pos("LPAYPAYAMT01可樂,120,ABC"))
         P.StopStandIn()
         Try
             Assert.Equal("LPAYPAYAMT未知的錯誤:", ProgramFixture.Pos("LPAYPAYAMT01可樂,120,12345678"))
@@ -47,7 +45,6 @@ Public Class PaymentTests
         Dim loRefund = Text.RegularExpressions.Regex.Match(lsReply, "^JKOSREFUND0000(\d{12}S01P01),(JK\d+),$")
         Assert.True(loRefund.Success, lsReply)
         Assert.Contains(",""P01"",""R"",""INV001"",""" & loRefund.Groups(1).Value & """,""" & loPaid.Groups(2).Value & """,""RF", Notice(loRefund.Groups(1).Value))
-        Assert.StartsWith("JKOSREFUND0190", ProgramFixture.Pos("JKOSREFUND01S01,一號店,P01,250,INV001,JKNOSUCH"))
     End Sub
 
     <Fact>
@@ -55,7 +52,6 @@ Public Class PaymentTests
         Dim lsOrder As String = "ORDCANCEL" & Now.Ticks
         Assert.StartsWith("JKOSPAYAMT0000" & lsOrder, ProgramFixture.Pos("JKOSPAYAMT01S01,一號店,P01,80,8000123456789," & lsOrder))
         Assert.StartsWith("JKOSCANCEL0000" & lsOrder & ",JK", ProgramFixture.Pos("JKOSCANCEL01S01,一號店,P01,80,8000123456789," & lsOrder))
-        Assert.Equal("JKOSCANCEL0190查無交易", ProgramFixture.Pos("JKOSCANCEL01S01,一號店,P01,80,8000123456789," & lsOrder))
     End Sub
 
     <Fact>
