@@ -50,9 +50,10 @@ Public Module bmBase
         Dim liAt As Integer = -1
         Dim lbIn As Boolean = False
         For i As Integer = 0 To loLines.Count - 1
-            If IniSection(loLines(i)) IsNot Nothing Then
+            Dim lsName As String = IniSection(loLines(i))
+            If lsName IsNot Nothing Then
                 If lbIn Then Exit For
-                lbIn = SameText(IniSection(loLines(i)), psSection)
+                lbIn = SameText(lsName, psSection)
                 If lbIn Then liAt = i + 1
             ElseIf lbIn AndAlso SameText(IniKey(loLines(i)), psKey) Then
                 loLines(i) = psKey & "=" & psValue
