@@ -34,8 +34,9 @@ Public Module bmBase
         If Not FileExists(psFile) Then Return ""
         Dim lsSection As String = Nothing
         For Each lsLine As String In File.ReadAllLines(psFile)
-            If IniSection(lsLine) IsNot Nothing Then
-                lsSection = IniSection(lsLine)
+            Dim lsName As String = IniSection(lsLine)
+            If lsName IsNot Nothing Then
+                lsSection = lsName
             ElseIf SameText(lsSection, psSection) AndAlso SameText(IniKey(lsLine), psKey) Then
                 Return Trim(Mid(lsLine, InStr(lsLine, "=") + 1))
             End If

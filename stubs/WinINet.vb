@@ -45,7 +45,7 @@ Public Module WinINet
     End Function
 
     ''' <summary>
-    ''' Runs one FTP command on psPath (from the connection's folder unless it starts with /) and
+    ''' Runs one FTP command on psPath (see RemotePath) and
     ''' returns the text the server sent, or Nothing when it failed. psLocal is the file that an
     ''' upload sends or a download writes.
     ''' </summary>
@@ -53,9 +53,8 @@ Public Module WinINet
                          Optional ByVal psLocal As String = Nothing, Optional ByVal psRenameTo As String = Nothing) As String
         Dim loConn As FtpConnection = TryCast(Item(phConnect), FtpConnection)
         If loConn Is Nothing Then Return Nothing
-        If Not psPath.StartsWith("/") Then psPath = loConn.Folder.TrimEnd("/"c) & "/" & psPath
         Try
-            Dim loReq As FtpWebRequest = CType(WebRequest.Create(loConn.Server & psPath), FtpWebRequest)
+            Dim loReq As FtpWebRequest = CType(WebRequest.Create(loConn.Server & RemotePath(loConn, psPath)), FtpWebRequest)
             loReq.Method = psMethod
             loReq.Credentials = loConn.Login
             loReq.UsePassive = loConn.Passive
@@ -87,6 +86,12 @@ Public Module WinINet
             msLastResponse = If(loResp Is Nothing, ex.Message, loResp.StatusDescription)
             Return Nothing
         End Try
+    End Function
+
+    ''' <summary>psPath from the connection's folder, unless it starts with /.</summary>
+    Private Function RemotePath(ByVal poConn As FtpConnection, ByVal psPath As String) As String
+        If psPath.StartsWith("/") Then Return psPath
+        Return poConn.Folder.TrimEnd("/"c) & "/" & psPath
     End Function
 
     Public Function InternetOpen(ByVal psAgent As String, ByVal piAccessType As Integer, ByVal psProxyName As String,
@@ -133,8 +138,7 @@ Public Module WinINet
     Public Function FtpSetCurrentDirectory(ByVal phConnect As Integer, ByVal psDir As String) As Boolean
         Dim loConn As FtpConnection = TryCast(Item(phConnect), FtpConnection)
         If loConn Is Nothing Then Return False
-        Dim lsFolder As String = If(psDir.StartsWith("/"), psDir, loConn.Folder.TrimEnd("/"c) & "/" & psDir)
-        lsFolder = New Uri("ftp://host" & lsFolder.TrimEnd("/"c) & "/").AbsolutePath
+        Dim lsFolder As String = New Uri("ftp://host" & RemotePath(loConn, psDir).TrimEnd("/"c) & "/").AbsolutePath
         If Ask(phConnect, lsFolder, WebRequestMethods.Ftp.ListDirectory) Is Nothing Then Return False
         loConn.Folder = lsFolder
         Return True
