@@ -34,8 +34,8 @@ Public Class CServMO
             sockServer.Start()
         Catch ex As Exception
             bmBase.WriteErr(ex, "RunServ. sockServ.Start")
-            ' Without a listening socket, no workers are started.
-            Exit Sub
+            ' Without a listening socket, no workers are started; the caller gets the error.
+            Throw
         End Try
 
         ' Caps the worker count at MAX_THREAD; a zero or negative count starts no workers.

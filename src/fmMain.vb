@@ -66,14 +66,14 @@ Public Class fmMain
         Dim idx As Integer
         Dim strID As String
         Try
-            ' A non-numeric PortNo throws here, which logs the error and returns before any
-            ' handler thread is created, so the service never starts.
+            ' A non-numeric PortNo, or a port in use, throws here: the error is logged and passed
+            ' on to cmdExec_Click before any handler thread is created, so the service stays stopped.
             miPortNo = CInt(msPortNo)
             sockServer = New TcpListener(IPAddress.Any, miPortNo)
             sockServer.Start()
         Catch ex As Exception
             WriteErr(ex, "RunServ. sockServ.Start")
-            Exit Sub
+            Throw
         End Try
 
         Try
@@ -274,7 +274,7 @@ L0:
         Exit Sub
 L1:
         ErrorProc("cmdExec_Click")
-        Resume
+        Resume L0
     End Sub
 
     Private Sub cmdStop_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdStop.Click
@@ -305,11 +305,13 @@ L1:
         Dim ls As String
         ' NotifyEventHandler only queues messages; they are written to the grid and log here,
         ' oldest first, once a second.
-        Do While mMsgList.Count <> 0
-            ls = mMsgList.Item(0)
-            writeFG(_T("連線", ""), ls)
-            mMsgList.RemoveAt(0)
-        Loop
+        SyncLock mMsgList
+            Do While mMsgList.Count <> 0
+                ls = mMsgList.Item(0)
+                writeFG(_T("連線", ""), ls)
+                mMsgList.RemoveAt(0)
+            Loop
+        End SyncLock
 
     End Sub
 
@@ -411,7 +413,10 @@ L1:
         On Error GoTo L1
         Dim lsErrMsg As String = ""
         Dim lsUserID As String = ""
-        mMsgList.Add(psMessage)
+        ' Raised on the handler threads while Timer1_Tick empties the list on the window's thread.
+        SyncLock mMsgList
+            mMsgList.Add(psMessage)
+        End SyncLock
 L0:
         On Error Resume Next
         Exit Sub

@@ -38,6 +38,17 @@ Public Class ServiceTests
         Assert.True(WaitFor(Function() Not ProgramFixture.CanConnect(ProgramFixture.Port)))
         Assert.True(WaitFor(Function() P.Grid().Contains("Service stop.")))
         Assert.True(OnUi(P.Main, Function() Find(P.Main, "cmdSetTCPPWD").Visible))
+        Dim loBusy As New Net.Sockets.TcpListener(Net.IPAddress.Any, ProgramFixture.Port)
+        loBusy.Start()
+        Try
+            Click(P.Main, P.Main, "cmdExec")
+            Dim loErr As Form = Dialog(P.Main, "frmMsg")
+            Assert.StartsWith("cmdExec_Click:", TextOf(loErr, "txtMsg"))
+            Click(P.Main, loErr, "cmdExit")
+            Assert.True(OnUi(P.Main, Function() Find(P.Main, "cmdExec").Visible AndAlso Not Find(P.Main, "cmdStop").Visible))
+        Finally
+            loBusy.Stop()
+        End Try
         Click(P.Main, P.Main, "cmdExec")
         P.WaitForService()
         Assert.StartsWith("LPAYECHOSV0000", ProgramFixture.Pos("LPAYECHOSV01"))
