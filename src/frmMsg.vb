@@ -59,6 +59,10 @@ L1:
         Else
             cmdExit.Text = psCancelButtonText
         End If
+        ' As in ShowMsg: a window that ShowGO showed is hidden, loses its handle, and its timer stops.
+        If Me.Visible Then Me.Hide()
+        Me.DestroyHandle()
+        Timer1.Enabled = False
 
         ' Only the OK button returns True. The cancel button and the close box both return False.
         If Me.ShowDialog = DialogResult.OK Then
@@ -82,6 +86,9 @@ L1:
         If Me.Visible Then
             Me.Hide()
         End If
+        ' Mono's ShowDialog disables every open form, and one that ShowGO showed stays open until its
+        ' handle goes: without this the dialog would take no click.
+        Me.DestroyHandle()
 
         txtMsg.Text = psMsg
         If psTitle = "" Then
@@ -141,6 +148,8 @@ L2:
             cmdExit.Visible = False
         End If
 
+        If Me.Visible Then Me.Hide()
+        Me.DestroyHandle()
         Me.ShowDialog()
 
 L0:
@@ -174,6 +183,8 @@ L1:
             cmdExit.Visible = False
         End If
 
+        If Me.Visible Then Me.Hide()
+        Me.DestroyHandle()
         Me.ShowDialog()
         ' True once the dialog closes by any route. False only if ShowDialog raised an error.
         ShowMsg = True
@@ -199,6 +210,9 @@ L1:
         Else
             cmdOK.Visible = False
         End If
+        If Me.Visible Then Me.Hide()
+        Me.DestroyHandle()
+        Timer1.Enabled = False
 
         If Me.ShowDialog() = DialogResult.OK Then
             Return True

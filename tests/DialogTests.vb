@@ -99,6 +99,19 @@ Public Class DialogTests
                      End Function)
         Assert.True(OnUi(P.Main, Function() loMsg.Visible))
         Assert.True(WaitFor(Function() Not OnUi(P.Main, Function() loMsg.Visible), 5))
+        ' A ShowGO window still open, whose timer would hide it within a second, is followed by a dialog that waits for its answer.
+        Dim loStillShown As Action = Sub()
+                                         Thread.Sleep(1500)
+                                         Assert.True(OnUi(P.Main, Function() loMsg.Visible))
+                                     End Sub
+        Assert.True(Answer(loMsg, Function()
+                                      loMsg.ShowGO("通知", "", 0)
+                                      Return loMsg.Sure("付款?")
+                                  End Function, "cmdOK", loStillShown))
+        Assert.True(Answer(loMsg, Function()
+                                      loMsg.ShowGO("通知", "", 0)
+                                      Return loMsg.ShowMsg("再試?", "標題", "Y")
+                                  End Function, "cmdOK", loStillShown))
     End Sub
 
     <Fact>
