@@ -7,8 +7,8 @@ Option Compare Text
 Public Class frmANumKey
     Private msDefault As String = ""
     ''' <summary>
-    ''' Set True only by the OK button and False by Exit; the Show and Enter methods turn it into
-    ''' their return value.
+    ''' Set True only by the OK button and False by Exit and before each showing; the Show and
+    ''' Enter methods turn it into their return value.
     ''' </summary>
     Private mbInputOK As Boolean = False
 
@@ -204,6 +204,7 @@ L1:
 
         msDefault = psDefault
         lblMsg.Text = ""
+        Me.Text = ""
 
         txtKey.Text = psDefault
 
@@ -215,6 +216,7 @@ L1:
             txtKey.PasswordChar = Chr(0)
             ' Any exception from showing the dialog is swallowed. The text is still copied and the
             ' result still comes from mbInputOK.
+            mbInputOK = False
             Me.ShowDialog()
         Catch ex As Exception
 
@@ -245,6 +247,7 @@ L1:
 
         Try
             txtKey.PasswordChar = Chr(0)
+            mbInputOK = False
             Me.ShowDialog()
         Catch ex As Exception
 
@@ -275,6 +278,7 @@ L1:
         msDefault = psDefault
         ' Stays set after the dialog closes. ShowInput and ShowInput2 clear it again.
         txtKey.PasswordChar = "*"
+        mbInputOK = False
         Me.ShowDialog()
 
         psInputText = txtKey.Text

@@ -139,6 +139,7 @@ Public Class DialogTests
                                Click(P.Main, loKeys, "cmdNum9")
                            End Sub))
         Assert.Equal("9", lsText)
+        Assert.False(Answer(loKeys, Function() loKeys.ShowInput(lsText), Nothing, Sub() P.Main.BeginInvoke(New Action(AddressOf loKeys.Close))))
         Assert.False(Answer(loKeys, Function() loKeys.ShowInput2(lsText, "新密碼", "77"), "cmdExit", Sub() Assert.Equal("新密碼", TextOf(loKeys, "lblMsg"))))
         Assert.Equal("77", lsText)
     End Sub
