@@ -300,6 +300,15 @@ Public Class CClientHandle
                     iLen = 0 : i = 0  '20201020
                 Catch ex As Exception
                     WriteErr(ex, msThreadID & "DoLoop=>Client Data Error.", msErrFile)
+                    ' A whole message was read (iLen is reset once it is answered): the client
+                    ' still waits for a reply.
+                    If iLen >= 12 Then
+                        Try
+                            SendMessage(bmBase.LeftFS(sSockGet, 10) & "E002" & ex.Message, sock)
+                        Catch exSend As Exception
+                            WriteErr(exSend, msThreadID & ":SendError", msErrFile)
+                        End Try
+                    End If
                     iLen = 0
                 End Try
                 Exit Do
@@ -633,6 +642,7 @@ L1:
             outstream = sReq.GetRequestStream
         Catch ex As Exception
             WriteErr(ex, "GetRequest", msErrFile)
+            Throw
         End Try
         outstream.Write(PostData, 0, PostData.Length)
         outstream.Flush()
@@ -642,6 +652,7 @@ L1:
         Dim sDataStream As System.IO.Stream = sResponse.GetResponseStream()
         Dim reader As New System.IO.StreamReader(sDataStream, Text.Encoding.UTF8)
         lsResult = reader.ReadToEnd()
+        sResponse.Close()
         lsResult = System.Web.HttpUtility.UrlDecode(lsResult, System.Text.Encoding.UTF8)
         Return lsResult
     End Function
@@ -939,6 +950,7 @@ L1:
         Dim sDataStream As System.IO.Stream = sResponse.GetResponseStream()
         Dim reader As New System.IO.StreamReader(sDataStream, System.Text.Encoding.UTF8)
         lsResult = reader.ReadToEnd()
+        sResponse.Close()
         lsLogMsg = "Return:" & lsResult
         lsResult = System.Web.HttpUtility.UrlDecode(lsResult, System.Text.Encoding.UTF8)
         Return lsResult
@@ -947,7 +959,8 @@ L0:
         Exit Function
 L1:
         ErrorSave("LPAY_Post" & lsLogMsg, msErrFile)
-        Resume L0
+        ' Passed on, so that RunHandle answers the client with an error code.
+        Throw Err.GetException()
 
     End Function
     Private Function MsgTCPCNT(ByVal psAPID As String, ByVal psCmdType As String, ByVal psCmdVer As String, ByVal psCmd As String) As String

@@ -18,11 +18,13 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
-    Public Sub LinePay_AnErrorCodeBecomesItsMessage_AndAnErrorReplyWithTheServiceDown()
+    Public Sub LinePay_AnErrorCodeBecomesItsMessage_AndBothServicesDownGiveTheSameErrorReply()
         Assert.Equal("LPAYREFUND1150找不到交易記錄", ProgramFixture.Pos("LPAYREFUND01NOSUCHORDER,10"))
         P.StopStandIn()
         Try
-            Assert.Equal("LPAYPAYAMT未知的錯誤:", ProgramFixture.Pos("LPAYPAYAMT01可樂,120,12345678"))
+            Dim lsDown As String = ProgramFixture.Pos("LPAYPAYAMT01可樂,120,12345678")
+            Assert.StartsWith("LPAYPAYAMTE002", lsDown)
+            Assert.Equal("JKOSPAYAMT" & Mid(lsDown, 11), ProgramFixture.Pos("JKOSPAYAMT01S01,一號店,P01,80,8000123456789"))
         Finally
             P.StartStandIn("LOCALKEY")
         End Try
