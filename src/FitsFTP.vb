@@ -18,6 +18,7 @@ Public Class FitsFTP
     ''' Zero means no connection. No method checks this before use, so Open must succeed first.
     ''' </summary>
     Private mhConnection As Integer    'Handle of the FTP Connection
+    Private hOpenHint As Long        'Handle of the Internet Connection, released by Close
     Sub New()
         RemoteHost = GetSetting("BKSendBHQ", "FTP", "FtpHostIP", "")
         RemoteUser = GetSetting("BKSendBHQ", "FTP", "FtpUserName", "")
@@ -66,7 +67,6 @@ Public Class FitsFTP
         On Error GoTo ErrorHandler
         Open = False
         Dim Retval As Boolean        'Return Value from functions
-        Dim hOpenHint As Long        'Handle of the Internet Connection
         Dim port As Integer
         Dim tmp As String = "WININET"
         Dim nAccessType As Integer = 1
@@ -139,6 +139,9 @@ ErrorHandler:
         On Error Resume Next
         If mhConnection <> 0 Then
             InternetCloseHandle(mhConnection)
+        End If
+        If hOpenHint <> 0 Then
+            InternetCloseHandle(hOpenHint)
         End If
     End Sub
     Function ChDir(ByVal psDir As String) As Boolean
