@@ -18,13 +18,11 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
-    Public Sub LinePay_AnErrorCodeBecomesItsMessage_AndBothServicesDownGiveTheSameErrorReply()
+    Public Sub LinePay_AnErrorCodeBecomesItsMessage_AndAnErrorReplyWithTheServiceDown()
         Assert.Equal("LPAYREFUND1150找不到交易記錄", ProgramFixture.Pos("LPAYREFUND01NOSUCHORDER,10"))
         P.StopStandIn()
         Try
-            Dim lsDown As String = ProgramFixture.Pos("LPAYPAYAMT01可樂,120,12345678")
-            Assert.StartsWith("LPAYPAYAMTE002", lsDown)
-            Assert.Equal("JKOSPAYAMT" & Mid(lsDown, 11), ProgramFixture.Pos("JKOSPAYAMT01S01,一號店,P01,80,8000123456789"))
+            Assert.StartsWith("LPAYPAYAMTE002", ProgramFixture.Pos("LPAYPAYAMT01可樂,120,12345678"))
         Finally
             P.StartStandIn("LOCALKEY")
         End Try

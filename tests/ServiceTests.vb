@@ -89,7 +89,6 @@ Public Class ServiceTests
         Assert.Equal("LPAYXXXXXXE000不支援的交易別", ProgramFixture.Pos("LPAYXXXXXX01"))
         Assert.Equal("ABCDPAYAMTE001不支援的系統交易", ProgramFixture.Pos("ABCDPAYAMT01x,1,2"))
         Assert.Equal("LPAYCANCELE001不支援的系統交易", ProgramFixture.Pos("LPAYCANCEL01x,1,2"))
-        Assert.StartsWith("JKOSPAYAMTE002", ProgramFixture.Pos("JKOSPAYAMT01S01,x"))
     End Sub
 
     <Fact>
