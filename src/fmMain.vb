@@ -47,7 +47,7 @@ Public Class fmMain
     Private Sub StopService()
         Dim idx As Integer
         Try
-            ' Only the slots StartServive filled are disposed; it relies on miThreadCount being
+            ' Only the slots StartService filled are disposed; it relies on miThreadCount being
             ' unchanged since the start.
             For idx = 0 To miThreadCount - 1
                 oHandle(idx).Dispose()
@@ -61,7 +61,7 @@ Public Class fmMain
         End Try
     End Sub
 
-    Private Sub StartServive()
+    Private Sub StartService()
 
         Dim idx As Integer
         Dim strID As String
@@ -261,7 +261,7 @@ L1:
         On Error GoTo L1
 
         TimerStart.Enabled = False
-        StartServive()
+        StartService()
         cmdStop.Visible = True
         cmdExec.Visible = False
         ' The password can only be changed while the service is stopped; cmdStop_Click shows the
