@@ -18,7 +18,7 @@ Public Class FitsFTP
     ''' Zero means no connection. No method checks this before use, so Open must succeed first.
     ''' </summary>
     Private mhConnection As Integer    'Handle of the FTP Connection
-    Private hOpenHint As Long        'Handle of the Internet Connection, released by Close
+    Private mhInternet As Long        'Handle of the Internet Connection, released by Close
     Sub New()
         RemoteHost = GetSetting("BKSendBHQ", "FTP", "FtpHostIP", "")
         RemoteUser = GetSetting("BKSendBHQ", "FTP", "FtpUserName", "")
@@ -74,13 +74,13 @@ Public Class FitsFTP
         Dim psProxyBypass As String = vbNullString
 
         'Open the Internet
-        hOpenHint = InternetOpen(tmp,
+        mhInternet = InternetOpen(tmp,
                                  nAccessType,
                                  psProxyName,
                                  psProxyBypass,
                                  0)
 
-        If hOpenHint = 0 Then  'Couldn't Open Connection
+        If mhInternet = 0 Then  'Couldn't Open Connection
             ErrorMesssage = BMBase._T("無法開啟連線", "")
             WriteLog(ErrorMesssage)
             Return Open
@@ -104,7 +104,7 @@ Public Class FitsFTP
             port = RemotePort
         End If
         If PassiveMode Then
-            mhConnection = InternetConnect(hOpenHint,
+            mhConnection = InternetConnect(mhInternet,
                                            RemoteHost,
                                            port,
                                            RemoteUser,
@@ -113,7 +113,7 @@ Public Class FitsFTP
                                            INTERNET_FLAG_PASSIVE,
                                            0)
         Else
-            mhConnection = InternetConnect(hOpenHint,
+            mhConnection = InternetConnect(mhInternet,
                                            RemoteHost,
                                            port,
                                            RemoteUser,
@@ -140,8 +140,8 @@ ErrorHandler:
         If mhConnection <> 0 Then
             InternetCloseHandle(mhConnection)
         End If
-        If hOpenHint <> 0 Then
-            InternetCloseHandle(hOpenHint)
+        If mhInternet <> 0 Then
+            InternetCloseHandle(mhInternet)
         End If
     End Sub
     Function ChDir(ByVal psDir As String) As Boolean
