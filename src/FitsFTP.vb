@@ -68,17 +68,14 @@ Public Class FitsFTP
         Open = False
         Dim Retval As Boolean        'Return Value from functions
         Dim port As Integer
-        Dim tmp As String = "WININET"
         Dim nAccessType As Integer = 1
-        Dim psProxyName As String = vbNullString
-        Dim psProxyBypass As String = vbNullString
 
         'Open the Internet
-        mhInternet = InternetOpen(tmp,
-                                 nAccessType,
-                                 psProxyName,
-                                 psProxyBypass,
-                                 0)
+        mhInternet = InternetOpen("WININET",
+                                  nAccessType,
+                                  vbNullString,
+                                  vbNullString,
+                                  0)
 
         If mhInternet = 0 Then  'Couldn't Open Connection
             ErrorMesssage = BMBase._T("無法開啟連線", "")
