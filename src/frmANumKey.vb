@@ -76,7 +76,7 @@ L1:
     ''' Only reached because KeyPreview is on in the designer, so Enter is seen here before the text
     ''' box handles it. Enter acts exactly like tapping OK.
     ''' </summary>
-    Private Sub fmKB_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub frmANumKey_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode = Keys.Enter Then cmdOK.PerformClick()
     End Sub
 
@@ -92,7 +92,7 @@ L1:
         KeyIn("+")
     End Sub
 
-    Private Sub fmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmANumKey_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
     End Sub
 
