@@ -41,10 +41,10 @@ Public Class CClientHandle
         msThreadID = psID
         Me.msUTF8MODE = psUTF8MODE
         '設定LOG路徑
-        Dim liPath As String
-        liPath = Application.StartupPath
-        msLogFile = liPath & "\" & msThreadID & "_Log.txt"
-        msErrFile = liPath & "\" & msThreadID & "_Err.txt"
+        Dim lsPath As String
+        lsPath = Application.StartupPath
+        msLogFile = lsPath & "\" & msThreadID & "_Log.txt"
+        msErrFile = lsPath & "\" & msThreadID & "_Err.txt"
         bmBase.ClearFile(msLogFile, 512)
         bmBase.ClearFile(msErrFile, 512)
 
@@ -903,14 +903,14 @@ L1:
 
         Dim lsChannelID As String
         Dim lsChannelSecret As String
-        Dim lsBrachID As String = ""
+        Dim lsBranchID As String = ""
         Dim lsLogMsg As String = ""
         '2018-12-04 用dev id 及barch_id來決定要使用的Channelid及secret
         lsChannelID = msChannelID
         lsChannelSecret = msChannelSecret
         If msLPAY_CUST = "SE" Then
-            lsBrachID = Mid(psDevID, 1, 2)
-            Select Case lsBrachID
+            lsBranchID = Mid(psDevID, 1, 2)
+            Select Case lsBranchID
                 Case "02"
                     lsChannelID = msChannel02
                     lsChannelSecret = msSecret02
@@ -925,7 +925,7 @@ L1:
                     lsChannelSecret = msSecret19
             End Select
         End If
-        WriteLog("BrancdID=" & lsBrachID & ", ChannelID=" & lsChannelID, msLogFile)
+        WriteLog("BrancdID=" & lsBranchID & ", ChannelID=" & lsChannelID, msLogFile)
         lsLogMsg = "ChannelID:" & lsChannelID
         System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
@@ -1019,7 +1019,7 @@ L1:
             vArr = Split(sItem, ",")
 
             Dim lsMethod As String = ""
-            Dim ldAmount As String = ""
+            Dim lsAmount As String = ""
             Dim lsCardNo As String = ""
             Dim i As Integer
             Dim vSplit() As String
@@ -1029,7 +1029,7 @@ L1:
                     Case "method"
                         lsMethod = vSplit(1)
                     Case "amount"
-                        ldAmount = vSplit(1)
+                        lsAmount = vSplit(1)
                     Case "maskedCreditCardNumber"
                         lsCardNo = vSplit(1)
                     Case Else
@@ -1039,13 +1039,13 @@ L1:
             Select Case UCase(lsMethod)
                 Case "CREDIT_CARD"
                     psCardNo = lsCardNo
-                    pdCCardAmt = bmBase.ValFS(ldAmount)
+                    pdCCardAmt = bmBase.ValFS(lsAmount)
                 Case "POINT"
-                    pdPointAmt = bmBase.ValFS(ldAmount)
+                    pdPointAmt = bmBase.ValFS(lsAmount)
                 Case "BALANCE"
-                    pdOneCardAmt = bmBase.ValFS(ldAmount)
+                    pdOneCardAmt = bmBase.ValFS(lsAmount)
                 Case "DISCOUNT"
-                    pdDiscountAmt = bmBase.ValFS(ldAmount)
+                    pdDiscountAmt = bmBase.ValFS(lsAmount)
                 Case Else
             End Select
         Next
