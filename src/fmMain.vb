@@ -176,7 +176,6 @@ Public Class fmMain
         lsFilePath = System.Reflection.Assembly.GetExecutingAssembly.Location
         lsName = System.IO.Path.GetFileName(lsFilePath)
         Dim fileInfo As IO.FileInfo = My.Computer.FileSystem.GetFileInfo(lsPath & "\" & lsName)
-        Dim lodate As Object = fileInfo.LastWriteTime
         '顯示IP
         Dim IP As IPHostEntry = Dns.GetHostEntry(Dns.GetHostName)
         Dim sIPAddr As String
@@ -187,7 +186,7 @@ Public Class fmMain
                 writeFG(_T("本機 IP ", ""), sIPAddr)
             End If
         Next
-        writeFG(_T("程式日期", ""), CStr(lodate))
+        writeFG(_T("程式日期", ""), CStr(fileInfo.LastWriteTime))
         writeFG(_T("執行路徑", ""), lsPath & "\" & lsName)
         cmdStop.Visible = False
         cmdExec.Visible = True
@@ -368,10 +367,8 @@ L1:
         Dim fileInfo As IO.FileInfo = My.Computer.FileSystem.GetFileInfo(lsPath & "\" & lsName)
         ' The click tooltip shows the file's creation time, while the startup log shows its last
         ' write time.
-        Dim lodate As Object = fileInfo.CreationTime
-
         Dim ToolTip1 As New ToolTip()
-        ToolTip1.SetToolTip(lblProgID, CStr(lodate))
+        ToolTip1.SetToolTip(lblProgID, CStr(fileInfo.CreationTime))
 
 L0:
         On Error Resume Next
