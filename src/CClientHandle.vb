@@ -349,7 +349,7 @@ Public Class CClientHandle
     End Sub
 
     Private Function DQuotStr(ByVal pvStr As String) As String
-        Const lsQuot As String = Chr(34)
+        Const lsQuot As String = ControlChars.Quote
         If InStr(1, pvStr, lsQuot, vbTextCompare) > 0 Then
             Return lsQuot & Trim(Replace(pvStr, lsQuot, "")) & lsQuot
         Else
@@ -735,7 +735,6 @@ L1:
     Private Function LinePay_Parse(ByVal psMsg As String, ByRef puData As UDT_LinePAY) As String
         On Error GoTo L1
         Dim sStr As String
-        Dim sBra As String = Chr(34)
         Dim pArr As String(), vArr As String()
         puData.ReturnData = psMsg
         Dim cCardNO As String = ""
@@ -748,7 +747,7 @@ L1:
 
         pArr = Split(sStr, ",")
         For Each sStr In pArr
-            sStr = Replace(sStr, sBra, "")
+            sStr = Replace(sStr, ControlChars.Quote, "")
             vArr = Split(sStr, ":")
             If vArr(0) = "returnCode" Then
                 puData.ReturnCode = vArr(1)
@@ -984,7 +983,7 @@ L1:
         Dim lsMsg As String = ""
         Dim sMsg As String
         sMsg = Replace(psMsg, " ", "")
-        sMsg = Replace(sMsg, Chr(34), "")
+        sMsg = Replace(sMsg, ControlChars.Quote, "")
         Dim liPos As Integer
         liPos = InStr(sMsg, "payInfo", vbTextCompare)
         sMsg = Mid(sMsg, liPos + 9)

@@ -171,7 +171,7 @@ Public Module bmBase
 
     ''' <summary>psText in double quotes, or single quotes when pbSingle; a quote inside is doubled.</summary>
     Public Function QuotStr(ByVal psText As String, ByVal pbSingle As Boolean) As String
-        Dim lsQuot As String = If(pbSingle, "'", Chr(34))
+        Dim lsQuot As String = If(pbSingle, "'", ControlChars.Quote)
         Return lsQuot & Replace(psText & "", lsQuot, lsQuot & lsQuot) & lsQuot
     End Function
 

@@ -213,7 +213,7 @@ L1:
 
         Try
             ' Masking is turned off here because EnterPWD may have set "*" on this same instance.
-            txtKey.PasswordChar = Chr(0)
+            txtKey.PasswordChar = ControlChars.NullChar
             ' Any exception from showing the dialog is swallowed. The text is still copied and the
             ' result still comes from mbInputOK.
             mbInputOK = False
@@ -246,7 +246,7 @@ L1:
         txtKey.SelectionStart = Len(txtKey.Text)
 
         Try
-            txtKey.PasswordChar = Chr(0)
+            txtKey.PasswordChar = ControlChars.NullChar
             mbInputOK = False
             Me.ShowDialog()
         Catch ex As Exception
