@@ -625,7 +625,7 @@ L1:
     Private Function JKOS_Post(ByVal psEndPoint As String, ByVal psSendMsg As String) As String
         Dim lsResult As String = ""
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertifications
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
         Catch ex As Exception
             WriteErr(ex)
@@ -887,7 +887,7 @@ L1:
         Resume L0
     End Function
 
-    Function AcceptAllCertifications(ByVal sender As Object,
+    Function AcceptValidCertifications(ByVal sender As Object,
          ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate,
          ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain,
          ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
@@ -926,7 +926,7 @@ L1:
         End If
         WriteLog("BrancdID=" & lsBranchID & ", ChannelID=" & lsChannelID, msLogFile)
         lsLogMsg = "ChannelID:" & lsChannelID
-        System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+        System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertifications
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
         Dim sReq As System.Net.WebRequest = System.Net.WebRequest.Create(lsURL)
         lsLogMsg = "request ok"
